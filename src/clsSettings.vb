@@ -78,6 +78,14 @@ Public Class clsSettings
     Public LogDir As String = "C:\Log"
 
     ''' <summary>
+    ''' Chr(145) to Chr(150) in ReplaceWordSpecialChar convert through code page 1252, which .NET
+    ''' only has once the code-pages encoding provider is registered.
+    ''' </summary>
+    Shared Sub New()
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+    End Sub
+
+    ''' <summary>
     ''' Settings are read straight away. Messages from every step are appended to ErrMsg, and
     ''' InitMissingValuesInDB inserts rows for keys not found.
     ''' </summary>
