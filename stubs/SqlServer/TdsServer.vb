@@ -141,7 +141,7 @@ Public Class TdsServer
                 Dim Text As Byte() = Encoding.Unicode.GetBytes(ex.Message)
                 Dim Server As Byte() = Encoding.Unicode.GetBytes("TdsServer")
                 W.Write(CByte(&HAA))
-                W.Write(CUShort(15 + Text.Length + Server.Length))
+                W.Write(CUShort(14 + Text.Length + Server.Length))
                 W.Write(ex.SqliteErrorCode)
                 W.Write(New Byte() {1, 16})
                 W.Write(CUShort(Text.Length \ 2))
