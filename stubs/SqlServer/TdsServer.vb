@@ -30,7 +30,9 @@ Public Class TdsServer
                 ClientThread.Start()
             Loop
         Catch ex As SocketException
-            ' The listener was stopped.
+            ' The listener was stopped while waiting.
+        Catch ex As InvalidOperationException
+            ' The listener was stopped before waiting.
         End Try
     End Sub
 
