@@ -368,8 +368,8 @@ Public Class clsSettings
                 ' Keys have the form "Category|Key", so part 0 is the category and part 1 is the
                 ' key. SQLQuotes wraps each part as an N'...' literal and doubles quotes, so it's
                 ' becomes N'it''s'.
-                LookupCat = SQLQuotes(Split(strKey.ToString, "|")(0), DBType.DBStringN)
-                LookupKey = SQLQuotes(Split(strKey.ToString, "|")(1), DBType.DBStringN)
+                LookupCat = SQLQuotes(Split(strKey, "|")(0), DBType.DBStringN)
+                LookupKey = SQLQuotes(Split(strKey, "|")(1), DBType.DBStringN)
                 strSQL = SQLQuotes(HT.Item(strKey), DBType.DBStringN)
 
                 ' All missing rows are collected into one batch with one statement per line and
@@ -387,11 +387,11 @@ Public Class clsSettings
         End If
 
         'validate configuration, contains local-IP?
-        If System.Text.RegularExpressions.Regex.IsMatch(AppProtocol & AppIP & AppName, "https?\:\/\/(localhost|127\.0\.0\.1|10\.\d+\.\d+\.\d+|172\.(16|17|18|19|20|21|22|23|24|25|26|27|28|29|30|31)\.\d+\.\d+|192\.168\.\d+\.\d+)", RegexOptions.IgnoreCase) Then
+        If Regex.IsMatch(AppProtocol & AppIP & AppName, "https?\:\/\/(localhost|127\.0\.0\.1|10\.\d+\.\d+\.\d+|172\.(16|17|18|19|20|21|22|23|24|25|26|27|28|29|30|31)\.\d+\.\d+|192\.168\.\d+\.\d+)", RegexOptions.IgnoreCase) Then
             ErrMsg &= IIf(Len(ErrMsg) > 0, vbCrLf, "") & "Possible misconfiguration on AppServer (tblCtcLookup): " & AppProtocol & AppIP & AppName
         End If
 
-        If System.Text.RegularExpressions.Regex.IsMatch(EmailAppProtocol & EmailAppIP & EmailAppName, "https?\:\/\/(localhost|127\.0\.0\.1|10\.\d+\.\d+\.\d+|172\.(16|17|18|19|20|21|22|23|24|25|26|27|28|29|30|31)\.\d+\.\d+|192\.168\.\d+\.\d+)", RegexOptions.IgnoreCase) Then
+        If Regex.IsMatch(EmailAppProtocol & EmailAppIP & EmailAppName, "https?\:\/\/(localhost|127\.0\.0\.1|10\.\d+\.\d+\.\d+|172\.(16|17|18|19|20|21|22|23|24|25|26|27|28|29|30|31)\.\d+\.\d+|192\.168\.\d+\.\d+)", RegexOptions.IgnoreCase) Then
             ErrMsg &= IIf(Len(ErrMsg) > 0, vbCrLf, "") & "Possible misconfiguration on EmailAppServer (tblCtcLookup): " & EmailAppProtocol & EmailAppIP & EmailAppName
         End If
 
@@ -406,8 +406,6 @@ Err:
 
 
     Public Function GetConfigDetails(ByVal Detailed As Boolean) As String
-        GetConfigDetails = ""
-
         GetConfigDetails = vbCrLf & "----- Begin Configuration Settings -----" _
             & vbCrLf & "SvcName/iCtcIndex: " & SvcName & " / " & iCtcIndex _
             & vbCrLf & "DBCnnStr: " & Regex.Replace(ConnStr & "", "(password|pwd)\s*=\s*[^;]*", "$1=****", RegexOptions.IgnoreCase) _
@@ -527,8 +525,7 @@ Err:
     Private Function ReplaceWordSpecialChar(ByVal strText As String) As String
         ' This must run before quote doubling in SQLQuotes, so the apostrophes produced from codes
         ' 145 and 146 are doubled as well.
-        Dim strResult As String = Replace(Replace(Replace(Replace(Replace(Replace(strText, Chr(145), "'"), Chr(146), "'"), Chr(147), """"), Chr(148), """"), Chr(149), "o"), Chr(150), "-")
-        ReplaceWordSpecialChar = strResult
+        Return Replace(Replace(Replace(Replace(Replace(Replace(strText, Chr(145), "'"), Chr(146), "'"), Chr(147), """"), Chr(148), """"), Chr(149), "o"), Chr(150), "-")
     End Function
 
     Private Function SQLQuotes(ByVal Data As Object, Optional ByVal DataType As DBType = DBType.DBStringN) As String
