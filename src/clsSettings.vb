@@ -104,7 +104,7 @@ Public Class clsSettings
         Dim SQL As String = ""
         Dim DR2 As DataRow = Nothing
         Dim Val As Integer = 0
-        Dim strSQL As String = ""
+        Dim Description As String = ""
         Dim InitSQL As String = ""
         Dim LookupCat As String = ""
         Dim LookupKey As String = ""
@@ -370,11 +370,11 @@ Public Class clsSettings
                 ' becomes N'it''s'.
                 LookupCat = SQLQuotes(Split(strKey, "|")(0), DBType.DBStringN)
                 LookupKey = SQLQuotes(Split(strKey, "|")(1), DBType.DBStringN)
-                strSQL = SQLQuotes(HT.Item(strKey), DBType.DBStringN)
+                Description = SQLQuotes(HT.Item(strKey), DBType.DBStringN)
 
                 ' All missing rows are collected into one batch with one statement per line and
                 ' sent in a single call.
-                InitSQL &= "INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description) VALUES (" & LookupCat & ", " & LookupKey & ", " & strSQL & ");" & vbCrLf
+                InitSQL &= "INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description) VALUES (" & LookupCat & ", " & LookupKey & ", " & Description & ");" & vbCrLf
             Next
 
             If Len(InitSQL) > 0 Then
